@@ -63,7 +63,7 @@ namespace Microsoft.WsusMigrationTools
                         continue;
                     }
                     // An update that is unapproved but has stale approvals falls through, so the
-                    // approvals of superseding updates can still be exported under it.
+                    // approvals of its other revisions can still be exported under it.
                     if( !update.IsApproved && update.HasStaleUpdateApprovals == false )
                     {
                         dataWriter.WriteStartElement( MigrationToolConstants.NoApprovalsNode );
@@ -75,16 +75,13 @@ namespace Microsoft.WsusMigrationTools
                     {
                         approvals.Add( approval );
                     }
-                    // Approvals of superseding updates are appended after the update's own, so the
+                    // Approvals of the update's other revisions are appended after its own, so the
                     // list can mix revisions; each Approval element records its own revision for
                     // that reason.
                     if( update.HasStaleUpdateApprovals )
                     {                               
-                        foreach( IUpdate relatedUpdate in update.GetRelatedUpdates( UpdateRelationship.UpdatesSupersedingThisUpdate ) )
+                        foreach( IUpdate relatedUpdate in update.GetRelatedUpdates( UpdateRelationship.UpdatesWithStaleUpdateApprovals ) )
                         { 
-                            // Only the revision number is compared, not the update id, so a
-                            // superseding update with an equal revision number contributes no
-                            // approvals.
                             if( relatedUpdate.Id.RevisionNumber != update.Id.RevisionNumber )
                             {
                                 foreach( IUpdateApproval approval in relatedUpdate.GetUpdateApprovals() )
