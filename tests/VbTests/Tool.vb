@@ -26,17 +26,36 @@ Public Module Tool
         Return Path.Combine(dir, "data.xml")
     End Function
 
-    Public Function Run(ByVal dir As String, ByVal part As String, ByVal exe As String, Optional ByVal args As String = "", Optional ByVal input As String = "") As String
+    ''' <summary>The settings the README starts every program with, pointed into the test's folder.</summary>
+    Public Function Settings(ByVal dir As String) As Dictionary(Of String, String)
+        Return New Dictionary(Of String, String) From {
+            {"UPDATESERVER_DATA", DataFile(dir)}, {"MONO_IOMAP", "all"}, {"LANG", "C.UTF-8"},
+            {"XDG_DATA_HOME", dir}, {"MONO_EVENTLOG_TYPE", "local:" & Path.Combine(dir, "events")}}
+    End Function
+
+    ''' <summary>Where a part's program, or a stand-in's for a folder under stubs/, is built.</summary>
+    Public Function Program(ByVal part As String, ByVal exe As String) As String
         Dim config As String = New DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory.TrimEnd("/"c)).Parent.Name
-        Dim psi As New ProcessStartInfo("mono", """" & Path.Combine(Root, part, "src", "bin", config, "net48", exe) & """ " & args)
+        Dim folder As String = Path.Combine(Root, part)
+        If Directory.Exists(Path.Combine(folder, "src")) Then folder = Path.Combine(folder, "src")
+        Return Path.Combine(folder, "bin", config, "net48", exe)
+    End Function
+
+    ''' <summary>Starts a part's program in the given folder.</summary>
+    Public Function Start(ByVal dir As String, ByVal part As String, ByVal exe As String, Optional ByVal args As String = "") As Process
+        Dim psi As New ProcessStartInfo("mono", """" & Program(part, exe) & """ " & args)
         psi.WorkingDirectory = dir
         psi.UseShellExecute = False
         psi.RedirectStandardOutput = True
         psi.RedirectStandardInput = True
-        psi.EnvironmentVariables("UPDATESERVER_DATA") = DataFile(dir)
-        psi.EnvironmentVariables("MONO_IOMAP") = "all"
-        psi.EnvironmentVariables("LANG") = "C.UTF-8"
-        Using p As Process = Process.Start(psi)
+        For Each setting In Settings(dir)
+            psi.EnvironmentVariables(setting.Key) = setting.Value
+        Next
+        Return Process.Start(psi)
+    End Function
+
+    Public Function Run(ByVal dir As String, ByVal part As String, ByVal exe As String, Optional ByVal args As String = "", Optional ByVal input As String = "") As String
+        Using p As Process = Start(dir, part, exe, args)
             p.StandardInput.Write(input)
             p.StandardInput.Close()
             Dim output As String = p.StandardOutput.ReadToEnd()
