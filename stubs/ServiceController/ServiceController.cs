@@ -1,6 +1,6 @@
 // STAND-IN for System.ServiceProcess.ServiceController (Mono's throws NotImplementedException from every member).
 // It reaches the services that the Service Control Manager stand-in (stubs/ServiceHost) installs and runs:
-// Start launches ServiceHost.exe beside this assembly, the other members talk to the running host.
+// Start launches ServiceHost.exe from the program's folder, the other members talk to the running host.
 using System.ComponentModel;
 using System.Diagnostics;
 using System.IO;
@@ -24,7 +24,7 @@ namespace System.ServiceProcess
         {
             if (!File.Exists(Host.ServiceFile(ServiceName)))
                 throw new InvalidOperationException("Service " + ServiceName + " was not found on this computer.");
-            string host = Path.Combine(Path.GetDirectoryName(typeof(ServiceController).Assembly.Location), "ServiceHost.exe");
+            string host = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "ServiceHost.exe");
             Process.Start(new ProcessStartInfo("mono", "\"" + host + "\" start " + ServiceName) { UseShellExecute = false });
         }
 

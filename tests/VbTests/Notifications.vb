@@ -3,7 +3,7 @@ Imports System.Net.Sockets
 
 ''' <summary>
 ''' The SMTP server the notification parts mail through: python3-aiosmtpd on 127.0.0.1:25, writing each
-''' message into a maildir.
+''' message into a maildir, started as the README starts it (lines longer than RFC 5321's limit accepted).
 ''' </summary>
 Public Class MailServer
     Implements IDisposable
@@ -12,7 +12,7 @@ Public Class MailServer
     Private ReadOnly Server As Process
 
     Public Sub New()
-        Server = Process.Start(New ProcessStartInfo("/usr/bin/python3", "-m aiosmtpd -n -l 127.0.0.1:25 -c aiosmtpd.handlers.Mailbox " & Folder) With {.UseShellExecute = False})
+        Server = Process.Start(New ProcessStartInfo("sh", Path.Combine(Root, "smtpd.sh") & " " & Folder) With {.UseShellExecute = False})
         For i As Integer = 1 To 100
             Try
                 Using client As New TcpClient("127.0.0.1", 25)
@@ -42,12 +42,19 @@ End Class
 
 <CollectionDefinition("Notifications")>
 Public Class NotificationsCollection
-    Implements ICollectionFixture(Of MailServer)
+    Implements ICollectionFixture(Of MailServer), ICollectionFixture(Of Desktop)
 End Class
 
 ''' <summary>The notification settings file, where both notification parts look for it on Mono.</summary>
 Public Module ServiceConfig
     Public ReadOnly ConfigFile As String = "/Update Services Notifications/ServiceConfig.xml"
+
+    ''' <summary>Sets this test's settings in this process, for the part's class run here and the programs it starts.</summary>
+    Public Sub UseSettings(ByVal dir As String)
+        For Each setting In Settings(dir)
+            Environment.SetEnvironmentVariable(setting.Key, setting.Value)
+        Next
+    End Sub
 
     Public Sub WriteConfig(Optional ByVal version As String = "2", Optional ByVal daily As Boolean = True, Optional ByVal weekly As Boolean = True)
         Directory.CreateDirectory(Path.GetDirectoryName(ConfigFile))

@@ -37,9 +37,7 @@ Public Class USNotifyServiceTests
 
     ''' <summary>The service's own class in this process, started with this test's settings.</summary>
     Private Function StartHere(ByVal dir As String) As USNotifyService.USNotifyService
-        For Each setting In Settings(dir)
-            Environment.SetEnvironmentVariable(setting.Key, setting.Value)
-        Next
+        UseSettings(dir)
         Dim service As New USNotifyService.USNotifyService()
         GetType(ServiceProcess.ServiceBase).GetMethod("OnStart", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(service, {New String() {}})
         Return service
