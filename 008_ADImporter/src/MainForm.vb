@@ -191,10 +191,12 @@ Public Class MainForm
                         Else
                             'Removes the computer if it exists in another target group
                             Dim TargetNodeMembers As TargetGroupMembers = SelectedNode.Tag
+                            'The group holds clones, so the computer is found by its name
+                            Dim StagedItem As ListViewItem = TargetNodeMembers.Computers.Items.Cast(Of ListViewItem)().FirstOrDefault(Function(Staged) Staged.Text = ADComputerItem.Text)
                             'Check if the computer exists in this group
-                            If TargetNodeMembers.Computers.Items.Contains(ADComputerItem) = True Then
+                            If StagedItem IsNot Nothing Then
                                 'Remove the computer from the collection
-                                TargetNodeMembers.Computers.Items.Remove(ADComputerItem)
+                                TargetNodeMembers.Computers.Items.Remove(StagedItem)
                                 Dim ListViewItem As New ListViewItem
                                 With ListViewItem
                                     .Text = ADComputerItem.Text

@@ -40,9 +40,10 @@ Public Class MailServer
     End Sub
 End Class
 
-<CollectionDefinition("Notifications")>
-Public Class NotificationsCollection
-    Implements ICollectionFixture(Of MailServer), ICollectionFixture(Of Desktop)
+''' <summary>The tests that use the shared hosts: the mail server, the display and the directory server.</summary>
+<CollectionDefinition("Hosts")>
+Public Class HostsCollection
+    Implements ICollectionFixture(Of MailServer), ICollectionFixture(Of Desktop), ICollectionFixture(Of DirectoryServer)
 End Class
 
 ''' <summary>The notification settings file, where both notification parts look for it on Mono.</summary>

@@ -2,7 +2,7 @@ Imports System.Reflection
 Imports System.Xml.Linq
 
 ''' <summary>USNotifyAdmin's own form, opened in this process on the test display.</summary>
-<Collection("Notifications")>
+<Collection("Hosts")>
 Public Class USNotifyAdminTests
     Private ReadOnly Mail As MailServer
 
@@ -14,10 +14,7 @@ Public Class USNotifyAdminTests
     Private Function Open(ByVal dir As String) As USNotifyAdmin.MainForm
         UseSettings(dir)
         Dim form As New USNotifyAdmin.MainForm()
-        form.Show()
-        ' Xvfb has no window manager to activate the window, so the activation a user's click gives is raised here.
-        GetType(Form).GetMethod("OnActivated", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(form, {EventArgs.Empty})
-        Application.DoEvents()
+        Desktop.Show(form)
         Return form
     End Function
 

@@ -5,7 +5,7 @@ Imports System.Reflection
 ''' USNotifyService: started through the Service Control Manager stand-in as the README starts it, and its
 ''' timer's work (CreateReports(False)) fired on the service's own class.
 ''' </summary>
-<Collection("Notifications")>
+<Collection("Hosts")>
 Public Class USNotifyServiceTests
     Private ReadOnly Mail As MailServer
 
