@@ -32,13 +32,6 @@ Public Class ADImporterTests
         Me.Directory = directory
     End Sub
 
-    Private Function Open(ByVal dir As String) As ADImporter.MainForm
-        UseSettings(dir)
-        Dim form As New ADImporter.MainForm()
-        Desktop.Show(form)
-        Return form
-    End Function
-
     Private Function Tree(ByVal form As Form, ByVal name As String) As TreeView
         Return Desktop.Find(Of TreeView)(form, name)
     End Function
@@ -72,7 +65,7 @@ Public Class ADImporterTests
 
     <Fact>
     Public Sub Start_ShowsTheDomainsOUsAndTheServersTargetGroups()
-        Dim form = Open(NewFolder())
+        Dim form = Desktop.Open(Of ADImporter.MainForm)(NewFolder())
         Dim root As TreeNode = Tree(form, "DSTreeView").Nodes.Cast(Of TreeNode)().Single()
         Assert.Equal("contoso.com/", root.Text)
         Assert.Equal({"Sales", "Servers"}, root.Nodes.Cast(Of TreeNode)().Select(Function(n) n.Text).OrderBy(Function(t) t))
@@ -82,7 +75,7 @@ Public Class ADImporterTests
 
     <Fact>
     Public Sub ExpandingAndSelectingOUs_ListsTheirChildOUsAndComputers()
-        Dim form = Open(NewFolder())
+        Dim form = Desktop.Open(Of ADImporter.MainForm)(NewFolder())
         Dim sales As TreeNode = Node(Tree(form, "DSTreeView").Nodes(0).Nodes, "Sales")
         sales.Expand()
         Assert.Equal({"Laptops"}, sales.Nodes.Cast(Of TreeNode)().Select(Function(n) n.Text))
@@ -98,7 +91,7 @@ Public Class ADImporterTests
 
     <Fact>
     Public Sub DoubleClickingAComputer_ShowsItsAttributes()
-        Dim form = Open(NewFolder())
+        Dim form = Desktop.Open(Of ADImporter.MainForm)(NewFolder())
         Check(form, "Servers")
         Dim computers As ListView = List(form, "DSComputersListView")
         computers.Items(0).Selected = True
@@ -113,7 +106,7 @@ Public Class ADImporterTests
     <Fact>
     Public Sub CreateWsusGroup_CreatesItOnTheServer_OrAsksForAName()
         Dim dir As String = NewFolder()
-        Dim form = Open(dir)
+        Dim form = Desktop.Open(Of ADImporter.MainForm)(dir)
         Dim name As Action(Of Form) = Sub(dialog)
                                           Desktop.Find(Of TextBox)(dialog, "txtGroupName").Text = If(dialog.Tag Is Nothing, "", "Lab")
                                           dialog.Tag = "named"
@@ -128,7 +121,7 @@ Public Class ADImporterTests
 
     <Fact>
     Public Sub AddComputers_StagesThemInTheSelectedGroup_MovingThemFromAnother()
-        Dim form = Open(NewFolder())
+        Dim form = Desktop.Open(Of ADImporter.MainForm)(NewFolder())
         Check(form, "Servers", "srv02.contoso.com")
         Assert.Equal({"Please select a WSUS Target Group"}, Press(form, "Button1", "OK"))
         Dim groups As TreeView = Tree(form, "WUSTreeView")
@@ -149,7 +142,7 @@ Public Class ADImporterTests
     <Fact>
     Public Sub Import_RegistersEveryStagedComputerInItsGroup()
         Dim dir As String = NewFolder()
-        Dim form = Open(dir)
+        Dim form = Desktop.Open(Of ADImporter.MainForm)(dir)
         Dim groups As TreeView = Tree(form, "WUSTreeView")
         groups.SelectedNode = Node(groups.Nodes, "Servers")
         Check(form, "Servers", "srv02.contoso.com")
@@ -176,7 +169,7 @@ Public Class ADImporterTests
                                                                                 panel.Add(Desktop.Find(Of GroupBox)(dialog, "DetailsGroupBox").Visible)
                                                                                 DialogAnswerer.Click(dialog, button)
                                                                             End Sub
-        Dim form = Open(NewFolder())
+        Dim form = Desktop.Open(Of ADImporter.MainForm)(NewFolder())
         Directory.Order("stop")
         Try
             Using dialogs As New DialogAnswerer(details("Details >>"), details("Details <<"), details("OK"))

@@ -25,6 +25,14 @@ Public Class Desktop
         Display.WaitForExit()
     End Sub
 
+    ''' <summary>Opens a part's form in this process with the test's settings.</summary>
+    Public Shared Function Open(Of T As {Form, New})(ByVal dir As String) As T
+        UseSettings(dir)
+        Dim form As New T()
+        Show(form)
+        Return form
+    End Function
+
     ''' <summary>Shows the form and lets the window manager activate it.</summary>
     Public Shared Sub Show(ByVal form As Form)
         form.Show()

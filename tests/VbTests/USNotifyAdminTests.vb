@@ -11,13 +11,6 @@ Public Class USNotifyAdminTests
         mail.TakeMessages()
     End Sub
 
-    Private Function Open(ByVal dir As String) As USNotifyAdmin.MainForm
-        UseSettings(dir)
-        Dim form As New USNotifyAdmin.MainForm()
-        Desktop.Show(form)
-        Return form
-    End Function
-
     Private Function Box(ByVal form As Form, ByVal name As String) As CheckBox
         Return Desktop.Find(Of CheckBox)(form, name)
     End Function
@@ -41,7 +34,7 @@ Public Class USNotifyAdminTests
     <Fact>
     Public Sub Open_ShowsTheSavedSettings_OrSaysAnOldFileIsIncompatible()
         WriteConfig(daily:=False, weekly:=True)
-        Dim form = Open(NewFolder())
+        Dim form = Desktop.Open(Of USNotifyAdmin.MainForm)(NewFolder())
         Assert.Equal("localhost", Text(form, "smtpServer").Text)
         Assert.Equal("wsus@contoso.com", Text(form, "ReplyAddress").Text)
         Assert.Equal("boss@contoso.com", Text(form, "StatusRecipientsTxt").Text)
@@ -52,7 +45,7 @@ Public Class USNotifyAdminTests
         CloseAnswering(form, "No")
         File.WriteAllText(ConfigFile, "<Service><hostname>old.contoso.com</hostname></Service>")
         Using dialogs As New DialogAnswerer("OK")
-            form = Open(NewFolder())
+            form = Desktop.Open(Of USNotifyAdmin.MainForm)(NewFolder())
             Assert.Contains("not compatible with this version of the application", dialogs.Seen.Single())
         End Using
         Assert.Equal("smtp.mycompany.com", Text(form, "smtpServer").Text)
@@ -64,7 +57,7 @@ Public Class USNotifyAdminTests
         Dim dir As String = NewFolder()
         WriteConfig()
         InstallService(dir)
-        Dim form = Open(dir)
+        Dim form = Desktop.Open(Of USNotifyAdmin.MainForm)(dir)
         Text(form, "ReplyAddress").Text = "admin@contoso.com"
         Text(form, "StatusRecipientsTxt").Text = "team@contoso.com"
         Box(form, "DailyStatusChk").Checked = False
@@ -88,11 +81,11 @@ Public Class USNotifyAdminTests
     <Fact>
     Public Sub CloseAfterAnEdit_SavesOnYesOnly()
         WriteConfig()
-        Dim form = Open(NewFolder())
+        Dim form = Desktop.Open(Of USNotifyAdmin.MainForm)(NewFolder())
         Text(form, "ReplyAddress").Text = "no@contoso.com"
         Assert.Equal({"Save settings before exiting?", "The service is not running. Start the service?"}, CloseAnswering(form, "No", "No"))
         Assert.Contains("<ReplyAddress>wsus@contoso.com</ReplyAddress>", File.ReadAllText(ConfigFile))
-        form = Open(NewFolder())
+        form = Desktop.Open(Of USNotifyAdmin.MainForm)(NewFolder())
         Text(form, "ReplyAddress").Text = "yes@contoso.com"
         CloseAnswering(form, "Yes", "No")
         Assert.Contains("<ReplyAddress>yes@contoso.com</ReplyAddress>", File.ReadAllText(ConfigFile))
@@ -101,7 +94,7 @@ Public Class USNotifyAdminTests
     <Fact>
     Public Sub Checkboxes_EnableAndClearTheFieldsTheyGovern()
         WriteConfig()
-        Dim form = Open(NewFolder())
+        Dim form = Desktop.Open(Of USNotifyAdmin.MainForm)(NewFolder())
         Box(form, "SendSyncReportChk").Checked = False
         Assert.False(Text(form, "SyncRecipientsTxt").Enabled)
         Box(form, "DailyStatusChk").Checked = False
@@ -122,7 +115,7 @@ Public Class USNotifyAdminTests
     <Fact>
     Public Sub Test_MailsTheSettingsToTheReplyAddress_OrShowsTheError()
         WriteConfig()
-        Dim form = Open(NewFolder())
+        Dim form = Desktop.Open(Of USNotifyAdmin.MainForm)(NewFolder())
         Dim seen As List(Of String)
         Using dialogs As New DialogAnswerer("OK", "OK")
             Desktop.Find(Of Button)(form, "MyTestButton").PerformClick()
@@ -146,7 +139,7 @@ Public Class USNotifyAdminTests
         InstallService(dir)
         Dim host = Start(dir, "stubs/ServiceHost", "ServiceHost.exe", "start USNotifyService")
         host.StandardOutput.ReadLine()
-        Dim form = Open(dir)
+        Dim form = Desktop.Open(Of USNotifyAdmin.MainForm)(dir)
         Using dialogs As New DialogAnswerer("OK", "OK")
             GetType(Control).GetMethod("OnDoubleClick", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(Desktop.Find(Of PictureBox)(form, "WusIcon"), {EventArgs.Empty})
             Assert.Equal({"Sending test commands to service", "Command Sent"}, dialogs.Seen)
