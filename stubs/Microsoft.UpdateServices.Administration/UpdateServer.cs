@@ -24,7 +24,7 @@ namespace Microsoft.UpdateServices.Administration
 {
     public class AdminProxy
     {
-        public const string DataFileVariable = "UPDATESERVER_DATA";
+        private const string DataFileVariable = "UPDATESERVER_DATA";
 
         public static IUpdateServer GetUpdateServer()
         {
@@ -43,7 +43,7 @@ namespace Microsoft.UpdateServices.Administration
 
     [Flags]
     public enum ApprovedStates { NotApproved = 1, LatestRevisionApproved = 2, Approved = 4, Any = -1 }
-    public enum UpdateApprovalAction { Install, Uninstall, NotApproved, Scan, Block }
+    public enum UpdateApprovalAction { Install, NotApproved, Scan, Block }
     public enum UpdateInstallationState { Unknown, NotApplicable, NotInstalled, Downloaded, Installed, Failed, InstalledPendingReboot }
     [Flags]
     public enum UpdateInstallationStates { InstalledPendingReboot = 1 << UpdateInstallationState.InstalledPendingReboot, All = -1 }
@@ -129,9 +129,7 @@ namespace Microsoft.UpdateServices.Administration
 
     public interface IComputerTarget
     {
-        string Id { get; }
         string FullDomainName { get; }
-        DateTime LastSyncTime { get; }
         DateTime LastReportedStatusTime { get; }
         IComputerTargetGroup GetComputerTargetGroup();
         UpdateInstallationInfoCollection GetUpdateInstallationInfoPerUpdate();
@@ -156,7 +154,6 @@ namespace Microsoft.UpdateServices.Administration
     public interface IUpdateClassification
     {
         Guid Id { get; }
-        string Title { get; }
     }
 
     public interface IUpdate
@@ -207,7 +204,6 @@ namespace Microsoft.UpdateServices.Administration
         int NotInstalledCount { get; }
         int DownloadedCount { get; }
         int InstalledCount { get; }
-        int InstalledPendingRebootCount { get; }
         int FailedCount { get; }
         DateTime LastUpdated { get; }
     }
@@ -487,7 +483,7 @@ namespace Microsoft.UpdateServices.Administration
                         case UpdateInstallationState.NotInstalled: NotInstalledCount++; break;
                         case UpdateInstallationState.Downloaded: DownloadedCount++; break;
                         case UpdateInstallationState.Installed: InstalledCount++; break;
-                        case UpdateInstallationState.InstalledPendingReboot: InstalledPendingRebootCount++; break;
+                        case UpdateInstallationState.InstalledPendingReboot: break;
                         case UpdateInstallationState.Failed: FailedCount++; break;
                         default: UnknownCount++; break;
                     }
@@ -502,7 +498,6 @@ namespace Microsoft.UpdateServices.Administration
         public int NotInstalledCount { get; private set; }
         public int DownloadedCount { get; private set; }
         public int InstalledCount { get; private set; }
-        public int InstalledPendingRebootCount { get; private set; }
         public int FailedCount { get; private set; }
         public DateTime LastUpdated { get; private set; }
     }
@@ -592,7 +587,7 @@ namespace Microsoft.UpdateServices.Administration
         public string Description { get { return Text("Description"); } }
         public string LegacyName { get { return Text("LegacyName"); } }
         internal Guid ClassificationId { get { return Guid("Classification"); } }
-        public string UpdateClassificationTitle { get { return S.GetUpdateClassification(ClassificationId).Title; } }
+        public string UpdateClassificationTitle { get { return ((Classification)S.GetUpdateClassification(ClassificationId)).Title; } }
         public DateTime ArrivalDate { get { return Date("Arrival", DateTime.MinValue); } }
         public DateTime CreationDate { get { return Date("Created", DateTime.MinValue); } }
         public MsrcSeverity MsrcSeverity
