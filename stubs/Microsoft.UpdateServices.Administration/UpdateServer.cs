@@ -421,14 +421,16 @@ namespace Microsoft.UpdateServices.Administration
         /// <summary>The state of an update here; one never reported is Unknown.</summary>
         internal UpdateInstallationState StateOf(Update u)
         {
-            XElement state = E.Elements("State").FirstOrDefault(x => new Guid((string)x.Attribute("Update")) == u.Id.UpdateId);
+            XElement state = StateElement(u);
             return state == null ? UpdateInstallationState.Unknown
                 : (UpdateInstallationState)Enum.Parse(typeof(UpdateInstallationState), state.Value);
         }
 
-        internal bool HasReported(Update u)
+        internal bool HasReported(Update u) { return StateElement(u) != null; }
+
+        private XElement StateElement(Update u)
         {
-            return E.Elements("State").Any(x => new Guid((string)x.Attribute("Update")) == u.Id.UpdateId);
+            return E.Elements("State").FirstOrDefault(x => new Guid((string)x.Attribute("Update")) == u.Id.UpdateId);
         }
 
         /// <summary>This computer's state for every update that is not declined, limited to the given states.</summary>
