@@ -437,7 +437,7 @@ Public Class USNotifyService
                 NextWeeklyCheck = LastWeeklyReport.Add(New TimeSpan(7, 0, 0, 0))
 
                 'Do the sync report first since we know it has pending information
-                If CreateSyncReport(Sync, TestOnly) Then
+                If CreateSyncReport(Sync, TestOnly) AndAlso SendSyncReport = True Then
                     ' This becomes the lower bound of the next sync query. It moves forward only
                     ' when something new was found and reported.
                     LastSyncReport = DateTime.Now

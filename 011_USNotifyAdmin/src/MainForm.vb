@@ -343,6 +343,7 @@ Public Class MainForm
 						' TimeSpan(0, 0, 45) is 45 seconds. WaitForStatus throws when the time
 						' runs out, which the inner catch reports as a time-out.
 						ServiceController.WaitForStatus(ServiceProcess.ServiceControllerStatus.Running, New TimeSpan(0, 0, 45))
+						Enabled = True
 					Catch ex As Exception
 						MessageBox.Show("Timed out waiting for the service to start.", "Update Services Notifications", MessageBoxButtons.OK, MessageBoxIcon.Error, MessageBoxDefaultButton.Button1)
 						Enabled = True

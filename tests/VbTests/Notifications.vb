@@ -57,10 +57,10 @@ Public Module ServiceConfig
         Next
     End Sub
 
-    Public Sub WriteConfig(Optional ByVal version As String = "2", Optional ByVal daily As Boolean = True, Optional ByVal weekly As Boolean = True)
+    Public Sub WriteConfig(Optional ByVal version As String = "2", Optional ByVal daily As Boolean = True, Optional ByVal weekly As Boolean = True, Optional ByVal sync As Boolean = True)
         Directory.CreateDirectory(Path.GetDirectoryName(ConfigFile))
         File.WriteAllText(ConfigFile, "<Service Version=""" & version & """><hostname>localhost</hostname><ReplyAddress>wsus@contoso.com</ReplyAddress>" &
-            "<SendSyncReport>True</SendSyncReport><SyncReportRecipients>admins@contoso.com</SyncReportRecipients>" &
+            "<SendSyncReport>" & sync & "</SendSyncReport><SyncReportRecipients>admins@contoso.com</SyncReportRecipients>" &
             "<SendStatusReportDaily>" & daily & "</SendStatusReportDaily><SendStatusReportWeekly>" & weekly & "</SendStatusReportWeekly>" &
             "<SendStatusReportAttachments>True</SendStatusReportAttachments><StatusReportRecipients>boss@contoso.com</StatusReportRecipients></Service>")
     End Sub

@@ -66,7 +66,8 @@ Public Class USNotifyAdminTests
             Desktop.Find(Of Button)(form, "MyOKButton").PerformClick()
             seen = dialogs.Seen
         End Using
-        Assert.Equal("The service is not running. Start the service?", seen(0))
+        Assert.Equal({"The service is not running. Start the service?", "Save settings before exiting?"}, seen)
+        Assert.True(form.IsDisposed)
         Dim saved As XElement = XDocument.Load(ConfigFile).Root
         Assert.Equal("2", saved.Attribute("Version").Value)
         Assert.Equal({"hostname", "ReplyAddress", "SendSyncReport", "SyncReportRecipients", "SendStatusReportDaily", "SendStatusReportWeekly", "SendStatusReportAttachments", "StatusReportRecipients"},

@@ -85,6 +85,20 @@ Public Class USNotifyServiceTests
     End Sub
 
     <Fact>
+    Public Sub Tick_WithSyncReportOff_MailsTheDueReportAndKeepsTheNewUpdatesForLater()
+        Dim dir As String = NewFolder()
+        WriteConfig(weekly:=False, sync:=False)
+        Dim service = StartHere(dir)
+        service.CreateReports(False)
+        Assert.Equal({"Update Services daily Status report"}, Mail.TakeMessages().Select(AddressOf Subject))
+        WriteConfig(weekly:=False)
+        service.CreateReports(False)
+        Dim messages = Mail.TakeMessages()
+        Assert.Equal({"Update Services synchronization notification"}, messages.Select(AddressOf Subject))
+        Assert.Contains("The following 5 new updates have been synchronized", messages(0))
+    End Sub
+
+    <Fact>
     Public Sub Tick_AfterHistory_SendsOnlyWhatIsNewAndDue()
         Dim dir As String = NewFolder()
         WriteConfig()
