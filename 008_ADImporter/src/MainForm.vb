@@ -64,6 +64,7 @@ Public Class MainForm
             Next
             WUSTreeView.EndUpdate()
         Catch ex As Exception
+            WUSTreeView.EndUpdate()
             ReportError(ex)
         End Try
     End Sub
@@ -98,6 +99,7 @@ Public Class MainForm
             Next
             WUSTreeView.EndUpdate()
         Catch ex As Exception
+            WUSTreeView.EndUpdate()
             ReportError(ex)
         End Try
     End Sub
@@ -276,7 +278,8 @@ Public Class MainForm
                 DirectorySearcher.Filter = "(OU=*)"
                 DirectorySearcher.SearchScope = SearchScope.OneLevel
                 Dim OUSearchResults As SearchResult
-                For Each OUSearchResults In DirectorySearcher.FindAll
+                Dim OUResults As SearchResultCollection = DirectorySearcher.FindAll
+                For Each OUSearchResults In OUResults
                     'Create an ADSI of the object
                     ADObj = OUSearchResults.GetDirectoryEntry
                     If ADObj.Name.StartsWith("OU=") Then
@@ -294,9 +297,11 @@ Public Class MainForm
                     End With
                     e.Node.Nodes.Add(OUnode)
                 Next
+                OUResults.Dispose()
             End If
             DSTreeView.EndUpdate()
         Catch ex As Exception
+            DSTreeView.EndUpdate()
             ReportError(ex)
         End Try
     End Sub
@@ -331,7 +336,8 @@ Public Class MainForm
                 DirectorySearcher.SearchRoot = DSTreeView.SelectedNode.Tag
                 DirectorySearcher.Filter = "(objectClass=computer)"
                 DirectorySearcher.SearchScope = SearchScope.OneLevel
-                For Each SearchResult In DirectorySearcher.FindAll
+                Dim ComputerResults As SearchResultCollection = DirectorySearcher.FindAll
+                For Each SearchResult In ComputerResults
                     'Reset the values for this computer
                     DNS = "Unknown"
                     _OperatingSystem = "Unknown"
@@ -381,9 +387,11 @@ Public Class MainForm
                     DSComputersListView.Items.Add(_ADComputerItem)
 
                 Next
+                ComputerResults.Dispose()
             End If
             DSComputersListView.EndUpdate()
         Catch ex As Exception
+            DSComputersListView.EndUpdate()
             ReportError(ex)
         End Try
     End Sub

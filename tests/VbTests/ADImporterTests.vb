@@ -170,16 +170,24 @@ Public Class ADImporterTests
                                                                                 DialogAnswerer.Click(dialog, button)
                                                                             End Sub
         Dim form = Desktop.Open(Of ADImporter.MainForm)(NewFolder())
+        Dim sales As TreeNode = Node(Tree(form, "DSTreeView").Nodes(0).Nodes, "Sales")
+        sales.Expand()
         Directory.Order("stop")
         Try
-            Using dialogs As New DialogAnswerer(details("Details >>"), details("Details <<"), details("OK"))
+            Using dialogs As New DialogAnswerer(details("Details >>"), details("Details <<"), details("OK"), "OK")
                 Check(form, "Servers")
                 Assert.Equal(3, dialogs.Seen.Count)
                 Assert.NotEmpty(dialogs.Seen.Distinct().Single())
+                sales.Nodes(0).Expand()
+                Assert.Equal(4, dialogs.Seen.Count)
             End Using
         Finally
             Directory.Order("start")
         End Try
+        ' The failed expand leaves the tree laying out the nodes that a later expand brings.
+        sales.Collapse()
+        sales.Expand()
+        Assert.True(sales.Nodes(0).IsVisible)
         form.Close()
         Assert.Equal({False, True, False}, panel)
     End Sub
