@@ -297,8 +297,8 @@ Public Class MainForm
 
 #Region "mainFrm_Closing - Check to see if any changes were made.  If so, ask to save, then exit the app"
 	''' <summary>
-	''' Only a Yes answer saves. The service check runs on every close, whether or not anything
-	''' changed.
+	''' Only a Yes answer saves, and Cancel keeps the form open. The service check runs on every
+	''' close, whether or not anything changed.
 	''' </summary>
 	Private Sub mainFrm_Closing(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles MyBase.Closing
 		Dim response As DialogResult
@@ -308,6 +308,9 @@ Public Class MainForm
 				response = MessageBox.Show("Save settings before exiting?", "Update Services Notifications", MessageBoxButtons.YesNoCancel, MessageBoxIcon.Question, MessageBoxDefaultButton.Button3)
 				If response = DialogResult.Yes Then
 					SaveSettings()
+				ElseIf response = DialogResult.Cancel Then
+					e.Cancel = True
+					Return
 				End If
 			End If
 			'        make sure the service is running
@@ -369,6 +372,7 @@ Public Class MainForm
 		'      Save the settings, make sure the service is running, then close.
 		Try
 			SaveSettings()
+			NeedSave = False
 			CheckServiceRunning()
 			Close()
 		Catch ex As Exception

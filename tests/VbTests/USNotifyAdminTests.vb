@@ -62,11 +62,11 @@ Public Class USNotifyAdminTests
         Text(form, "StatusRecipientsTxt").Text = "team@contoso.com"
         Box(form, "DailyStatusChk").Checked = False
         Dim seen As List(Of String)
-        Using dialogs As New DialogAnswerer("Yes", "No")
+        Using dialogs As New DialogAnswerer("Yes")
             Desktop.Find(Of Button)(form, "MyOKButton").PerformClick()
             seen = dialogs.Seen
         End Using
-        Assert.Equal({"The service is not running. Start the service?", "Save settings before exiting?"}, seen)
+        Assert.Equal({"The service is not running. Start the service?"}, seen)
         Assert.True(form.IsDisposed)
         Dim saved As XElement = XDocument.Load(ConfigFile).Root
         Assert.Equal("2", saved.Attribute("Version").Value)
@@ -80,10 +80,12 @@ Public Class USNotifyAdminTests
     End Sub
 
     <Fact>
-    Public Sub CloseAfterAnEdit_SavesOnYesOnly()
+    Public Sub CloseAfterAnEdit_SavesOnYesOnly_AndStaysOpenOnCancel()
         WriteConfig()
         Dim form = Desktop.Open(Of USNotifyAdmin.MainForm)(NewFolder())
         Text(form, "ReplyAddress").Text = "no@contoso.com"
+        Assert.Equal({"Save settings before exiting?"}, CloseAnswering(form, "Cancel", "No"))
+        Assert.False(form.IsDisposed)
         Assert.Equal({"Save settings before exiting?", "The service is not running. Start the service?"}, CloseAnswering(form, "No", "No"))
         Assert.Contains("<ReplyAddress>wsus@contoso.com</ReplyAddress>", File.ReadAllText(ConfigFile))
         form = Desktop.Open(Of USNotifyAdmin.MainForm)(NewFolder())
