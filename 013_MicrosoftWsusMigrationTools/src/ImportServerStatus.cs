@@ -178,7 +178,7 @@ namespace Microsoft.WsusMigrationTools
                         int revision = Convert.ToInt32(approvalString[2]);
                         string groupName = approvalString[3];
                         if (srcApproval.Action == action &&
-                            srcApproval.GetComputerTargetGroup().Id == FindTargetGroupByName(groupName).Id &&
+                            srcApproval.GetComputerTargetGroup().Id == FindTargetGroupByName(groupName)?.Id &&
                             srcApproval.GetUpdate().Id.RevisionNumber == revision)
                         {
                             if (srcApproval.Deadline.ToString("u") == deadline.ToString("u"))

@@ -126,6 +126,17 @@ namespace CsTests
         }
 
         [Fact]
+        public void ImportApprovals_ForAGroupNotOnTheServer_SaysSoAndGoesOn()
+        {
+            string a = ExportFrom(ServerA()), b = ServerB();
+            File.WriteAllText(a, File.ReadAllText(a).Replace("<ApprovalGroup>Workstations</ApprovalGroup>", "<ApprovalGroup>Testing</ApprovalGroup>"), System.Text.Encoding.Unicode);
+            string printed = Run(b, Import, "WsusMigrationImport.exe", "\"" + a + "\" Approvals None");
+            Assert.Contains("Removed 'Install' approval on update Security Update for Windows (KB900001)", printed);
+            Assert.Contains("revision 101 as target group 'Testing' was not found.", printed);
+            Assert.Contains("Update '00000006-0000-4000-8000-000000000000' with revision 400 does not exist", printed);
+        }
+
+        [Fact]
         public void Usage_OnMissingArgumentsOrHelp_AndFailureOnBadMode()
         {
             string dir = NewFolder();
