@@ -73,7 +73,7 @@ Module ApprovedUpdatesToXML
             'Catches any errors
         Catch ex As Exception
             Console.WriteLine("An error occured:" & vbCrLf & "Error text: " & ex.Message & vbCrLf & "Stack trace: " & ex.StackTrace & vbCrLf)
-            xml.Close()
+            If xml IsNot Nothing Then xml.Close()
             End
         End Try
     End Sub
