@@ -193,12 +193,14 @@ Public Class USNotifyService
                 ' GetAttribute returns Nothing when the Version attribute is absent.
                 If Version Is Nothing Then
                     WriteErrorEventLogMessage(New Exception("Invalid Configuration file: " + Version), "The version of the server configuration file being used is not compatible with this version of the service. Terminiating the service. ")
+                    .Close()
                     Return False
                 End If
 
                 ' This is an exact string match, so a value such as "2.0" is rejected.
                 If Version.CompareTo("2") <> 0 Then
                     WriteErrorEventLogMessage(New Exception("Invalid Configuration file: " + Version), "The version of the server configuration file being used is not compatible with this version of the service. Terminiating the service.")
+                    .Close()
                     Return False
                 End If
 
