@@ -129,13 +129,13 @@ Public Class USNotifyService
         ' A missing history file leaves every last-sent date at MinValue.
         GetLastCheckDate()
         EventLog.WriteEntry("The service started with the following configuration: " + _
-        ChrW(13) + ChrW(10) + "Server: " + MailServer + ChrW(13) + ChrW(10) + "Reply address: " + ReplyAddress + _
-        ChrW(13) + ChrW(10) + "Send Sync report: " + SendSyncReport.ToString + _
-        ChrW(13) + ChrW(10) + "Recipients: " + SyncRecipients + _
-        ChrW(13) + ChrW(10) + "Send Daily Status report: " + ReportDailyStatus.ToString + _
-        ChrW(13) + ChrW(10) + "Send Weekly Status report: " + ReportWeeklyStatus.ToString + _
-        ChrW(13) + ChrW(10) + "Send Status report attachments: " + SendAttachments.ToString + _
-        ChrW(13) + ChrW(10) + "Recipients: " + StatusRecipients, _
+        vbCrLf + "Server: " + MailServer + vbCrLf + "Reply address: " + ReplyAddress + _
+        vbCrLf + "Send Sync report: " + SendSyncReport.ToString + _
+        vbCrLf + "Recipients: " + SyncRecipients + _
+        vbCrLf + "Send Daily Status report: " + ReportDailyStatus.ToString + _
+        vbCrLf + "Send Weekly Status report: " + ReportWeeklyStatus.ToString + _
+        vbCrLf + "Send Status report attachments: " + SendAttachments.ToString + _
+        vbCrLf + "Recipients: " + StatusRecipients, _
         EventLogEntryType.Information, 1)
     End Sub
 
@@ -281,7 +281,7 @@ Public Class USNotifyService
                 ' this can happen if the service was just installed - log as information, but not an error
                 EventLog.WriteEntry("The service was unable to load the date and time of the last check. If this is the 1st time the service has been run this is expected." + _
                 "If this message occurs more than once, check to see that the server history file exists and has the appropriate permissions" + _
-                ChrW(13) + ChrW(10) + "expected file location:" + filepath, EventLogEntryType.Information, 1)
+                vbCrLf + "expected file location:" + filepath, EventLogEntryType.Information, 1)
                 Return False
             End If
 
@@ -377,9 +377,9 @@ Public Class USNotifyService
         Dim ErrorLog As New Text.StringBuilder
 
         Try
-            ErrorLog.Append(msg + ChrW(13) + ChrW(10) + _
+            ErrorLog.Append(msg + vbCrLf + _
                 "Details:" + ex.ToString + _
-                ChrW(13) + ChrW(10))
+                vbCrLf)
 
             ' Walks the chain one level per pass until no inner exception is left.
             Do Until ex.InnerException Is Nothing
@@ -515,17 +515,17 @@ Public Class USNotifyService
             "SectionHead { font-family: Tahoma; font-size: 8pt; color: #FFFFFF; font-weight: bold; margin: 4 5; background-color: #ABA483 }" + _
             ".SubTable    { font-family: Tahoma; font-size: 8pt; margin-left: 10; margin-right: 10 }" + _
             ".MainTable   { font-family: Tahoma; font-size: 8pt; border: 2px solid #ABA483 }" + _
-            "--></style></head><body>" + ChrW(13) + ChrW(10))
+            "--></style></head><body>" + vbCrLf)
 
             Body.AppendFormat("<table border='1' width='98%' id='MainTable' class='MainTable' style='border-collapse: collapse; border-width: 1px'>" + _
             " <tr><td class='SectionHead' nowrap align='left' valign='top'><p style='margin-left: 3px'>Status as of {0} {1}</td></tr>" + _
             "<tr><td style='border-bottom-style: none; border-bottom-width: medium'>This email summarizes the status of the Update Services Server named {2}.</td></tr>" + _
             "<tr><td style='border-top-style: none; border-top-width: medium'>&nbsp;</td></tr>" + _
             "<tr><td class='SectionHead' align='left' valign='top' nowrap><p style='margin-left: 3px'>Computer Status</td></tr>" + _
-            "<tr><td>" + ChrW(13) + ChrW(10), DateTime.Now.ToLongDateString, DateTime.Now.ToShortTimeString, wusServerName)
+            "<tr><td>" + vbCrLf, DateTime.Now.ToLongDateString, DateTime.Now.ToShortTimeString, wusServerName)
 
-            Body.Append("<table border='0' width='90%' id='ComputerStatus' class='SubTable' style='border-collapse: collapse'>" + ChrW(13) + ChrW(10))
-            Body.Append("<tr><td nowrap><b>Computer Group</b></td><td nowrap><b><p align='right'>Computers needing updates</b></td><td nowrap><b><p align='right'>Computers with Errors</b></td></tr>" + ChrW(13) + ChrW(10))
+            Body.Append("<table border='0' width='90%' id='ComputerStatus' class='SubTable' style='border-collapse: collapse'>" + vbCrLf)
+            Body.Append("<tr><td nowrap><b>Computer Group</b></td><td nowrap><b><p align='right'>Computers needing updates</b></td><td nowrap><b><p align='right'>Computers with Errors</b></td></tr>" + vbCrLf)
 
             ComputerGroups = Server.GetComputerTargetGroups()
 
@@ -544,7 +544,7 @@ Public Class USNotifyService
                 If sum.FailedCount > 0 Then ComputersFailing += 1
             Next
 
-            Body.AppendFormat("<tr><td><P style='margin-left: 5px'>{0}</td><td><p align='right'>{1}</td><td><p align='right'>{2}</td></tr>" + ChrW(13) + ChrW(10), _
+            Body.AppendFormat("<tr><td><P style='margin-left: 5px'>{0}</td><td><p align='right'>{1}</td><td><p align='right'>{2}</td></tr>" + vbCrLf, _
             "All Computers", ComputersNeeded, ComputersFailing)
 
             ' The same two counters serve every row, so they must be zeroed after each row is
@@ -565,7 +565,7 @@ Public Class USNotifyService
                 If sum.FailedCount > 0 Then ComputersFailing += 1
             Next
 
-            Body.AppendFormat("<tr><td><P style='margin-left: 5px'>{0}</td><td><p align='right'>{1}</td><td><p align='right'>{2}</td></tr>" + ChrW(13) + ChrW(10), _
+            Body.AppendFormat("<tr><td><P style='margin-left: 5px'>{0}</td><td><p align='right'>{1}</td><td><p align='right'>{2}</td></tr>" + vbCrLf, _
             "Unassigned Computers", ComputersNeeded, ComputersFailing)
 
             ComputersNeeded = 0
@@ -595,7 +595,7 @@ Public Class USNotifyService
                             If sum2.FailedCount > 0 Then ComputersFailing += 1
                         Next
 
-                        Body.AppendFormat("<tr><td><P style='margin-left: 5px'>{0}</td><td><p align='right'>{1}</td><td><p align='right'>{2}</td></tr>" + ChrW(13) + ChrW(10), _
+                        Body.AppendFormat("<tr><td><P style='margin-left: 5px'>{0}</td><td><p align='right'>{1}</td><td><p align='right'>{2}</td></tr>" + vbCrLf, _
                         grp.name(), ComputersNeeded, ComputersFailing)
 
                         ComputersNeeded = 0
@@ -606,7 +606,7 @@ Public Class USNotifyService
 
                 ' This closes the computer status table before the update sections begin.
                 Body.Append("<tr><td>&nbsp;</td><td>&nbsp;</td></tr>" + _
-                "</tr></table>" + ChrW(13) + ChrW(10))
+                "</tr></table>" + vbCrLf)
 
             End With
 
@@ -628,8 +628,8 @@ Public Class USNotifyService
             ' Get all nonsecurity update status from the server
             NonSecurityUpdates = Server.GetUpdates(ApprovedStates.NotApproved Or ApprovedStates.LatestRevisionApproved, DateTime.MinValue, DateTime.MaxValue, Nothing, NonSecurityClassifications)
 
-            Body.Append("<tr><td class='SectionHead' nowrap align='left' valign='top'><p style='margin-left: 3px'>Update Status</td></tr><tr><td>" + ChrW(13) + ChrW(10))
-            Body.Append("<table border='0' width='25%' id='UpdateStatus' class='SubTable' style='border-collapse: collapse'>" + ChrW(13) + ChrW(10))
+            Body.Append("<tr><td class='SectionHead' nowrap align='left' valign='top'><p style='margin-left: 3px'>Update Status</td></tr><tr><td>" + vbCrLf)
+            Body.Append("<table border='0' width='25%' id='UpdateStatus' class='SubTable' style='border-collapse: collapse'>" + vbCrLf)
             ComputersNeeded = 0
             ComputersFailing = 0
 
@@ -651,10 +651,10 @@ Public Class USNotifyService
                 Next
             Next
 
-            Body.AppendFormat("<tr><td nowrap>Security and Critical Updates Approved: </td><td><p align='right'>{0}</td></tr>" + ChrW(13) + ChrW(10), SecurityUpdates.Count)
-            Body.AppendFormat("<tr><td nowrap>Security and Critical Updates Needed: </td><td><p align='right'>{0}</td></tr>" + ChrW(13) + ChrW(10), ComputersNeeded)
-            Body.AppendFormat("<tr><td nowrap>Security and Critical Updates with errors: </td><td><p align='right'>{0}</td></tr>" + ChrW(13) + ChrW(10), ComputersFailing)
-            Body.AppendFormat("<tr><td nowrap>&nbsp;</td><td>&nbsp;</td></tr>" + ChrW(13) + ChrW(10))
+            Body.AppendFormat("<tr><td nowrap>Security and Critical Updates Approved: </td><td><p align='right'>{0}</td></tr>" + vbCrLf, SecurityUpdates.Count)
+            Body.AppendFormat("<tr><td nowrap>Security and Critical Updates Needed: </td><td><p align='right'>{0}</td></tr>" + vbCrLf, ComputersNeeded)
+            Body.AppendFormat("<tr><td nowrap>Security and Critical Updates with errors: </td><td><p align='right'>{0}</td></tr>" + vbCrLf, ComputersFailing)
+            Body.AppendFormat("<tr><td nowrap>&nbsp;</td><td>&nbsp;</td></tr>" + vbCrLf)
 
             'Non critical and security
             Dim grp5 As Guid
@@ -673,32 +673,32 @@ Public Class USNotifyService
                 Next
             Next
 
-            Body.AppendFormat("<tr><td nowrap>Non-security and non-critical Updates Approved: </td><td><p align='right'>{0}</td></tr>" + ChrW(13) + ChrW(10), NonSecurityUpdates.Count)
-            Body.AppendFormat("<tr><td nowrap>Non-security and non-critical Updates Needed: </td><td><p align='right'>{0}</td></tr>" + ChrW(13) + ChrW(10), ComputersNeeded)
-            Body.AppendFormat("<tr><td nowrap>Non-security and non-critical Updates with errors: </td><td><p align='right'>{0}</td></tr>" + ChrW(13) + ChrW(10), ComputersFailing)
-            Body.AppendFormat("<tr><td>&nbsp;</td><td>&nbsp;</td></tr>" + ChrW(13) + ChrW(10))
+            Body.AppendFormat("<tr><td nowrap>Non-security and non-critical Updates Approved: </td><td><p align='right'>{0}</td></tr>" + vbCrLf, NonSecurityUpdates.Count)
+            Body.AppendFormat("<tr><td nowrap>Non-security and non-critical Updates Needed: </td><td><p align='right'>{0}</td></tr>" + vbCrLf, ComputersNeeded)
+            Body.AppendFormat("<tr><td nowrap>Non-security and non-critical Updates with errors: </td><td><p align='right'>{0}</td></tr>" + vbCrLf, ComputersFailing)
+            Body.AppendFormat("<tr><td>&nbsp;</td><td>&nbsp;</td></tr>" + vbCrLf)
 
             Body.Append("</tr></table>")
 
-            Body.Append("<tr><td class='SectionHead' nowrap align='left' valign='top'><p style='margin-left: 3px'>Synchronization Status</td></tr><tr><td>" + ChrW(13) + ChrW(10))
-            Body.Append("<table border='0' width='25%' id='SyncStatus' class='SubTable' style='border-collapse: collapse'>" + ChrW(13) + ChrW(10))
+            Body.Append("<tr><td class='SectionHead' nowrap align='left' valign='top'><p style='margin-left: 3px'>Synchronization Status</td></tr><tr><td>" + vbCrLf)
+            Body.Append("<table border='0' width='25%' id='SyncStatus' class='SubTable' style='border-collapse: collapse'>" + vbCrLf)
 
             syncinfo = Server.GetSubscription().GetLastSynchronizationInfo()
-            Body.AppendFormat("<tr><td nowrap>Last sync: </td><td>{0}</td></tr>" + ChrW(13) + ChrW(10), syncinfo.EndTime.ToLocalTime)
-            Body.AppendFormat("<tr><td nowrap>Last sync result: </td><td>{0}</a></td></tr>" + ChrW(13) + ChrW(10), syncinfo.Result.ToString)
+            Body.AppendFormat("<tr><td nowrap>Last sync: </td><td>{0}</td></tr>" + vbCrLf, syncinfo.EndTime.ToLocalTime)
+            Body.AppendFormat("<tr><td nowrap>Last sync result: </td><td>{0}</a></td></tr>" + vbCrLf, syncinfo.Result.ToString)
 
             ' A next synchronization time of MinValue means no schedule is set, so it is shown as
             ' Manual.
             If Server.GetSubscription().GetNextSynchronizationTime.Equals(DateTime.MinValue) Then
-                Body.Append("<tr><td nowrap>Next Sync: </td><td>Manual</td></tr>" + ChrW(13) + ChrW(10))
+                Body.Append("<tr><td nowrap>Next Sync: </td><td>Manual</td></tr>" + vbCrLf)
             Else
-                Body.AppendFormat("<tr><td nowrap>Next Sync: </td><td>{0}</td></tr>" + ChrW(13) + ChrW(10), Server.GetSubscription().GetNextSynchronizationTime.ToLocalTime)
+                Body.AppendFormat("<tr><td nowrap>Next Sync: </td><td>{0}</td></tr>" + vbCrLf, Server.GetSubscription().GetNextSynchronizationTime.ToLocalTime)
             End If
 
-            Body.Append("<tr><td>&nbsp;</td><td>&nbsp;</td></tr>" + ChrW(13) + ChrW(10))
+            Body.Append("<tr><td>&nbsp;</td><td>&nbsp;</td></tr>" + vbCrLf)
 
             ' Close out the tables
-            Body.Append("</tr></table></table></body></html>" + ChrW(13) + ChrW(10))
+            Body.Append("</tr></table></table></body></html>" + vbCrLf)
 
 
             ' This entry is written before the caller sends the mail. It records that the report
@@ -706,14 +706,14 @@ Public Class USNotifyService
             Select Case Frequency
                 Case ReportType.DailyStatus
                     EventLog.WriteEntry("A daily status report was generated at " + DateTime.Now.ToString + " and email was sent." + _
-                    ChrW(13) + ChrW(10) + _
-                    "The last report was " + LastDailyReport.ToString + ChrW(13) + ChrW(10) + _
+                    vbCrLf + _
+                    "The last report was " + LastDailyReport.ToString + vbCrLf + _
                     "The next check is scheduled for " + DateTime.Now.Add(New TimeSpan(1, 0, 0, 0)).ToString, _
                     EventLogEntryType.Information, 4)
                 Case ReportType.WeeklyStatus
                     EventLog.WriteEntry("A weekly status report was generated at " + DateTime.Now.ToString + " and email was sent." + _
-                    ChrW(13) + ChrW(10) + _
-                    "The last report was " + LastWeeklyReport.ToString + ChrW(13) + ChrW(10) + _
+                    vbCrLf + _
+                    "The last report was " + LastWeeklyReport.ToString + vbCrLf + _
                     "The next check is scheduled for " + DateTime.Now.Add(New TimeSpan(7, 0, 0, 0)).ToString, _
                     EventLogEntryType.Information, 4)
                 Case Else
@@ -790,22 +790,22 @@ Public Class USNotifyService
             "SectionHead { font-family: Tahoma; font-size: 8pt; color: #FFFFFF; font-weight: bold; margin: 4 5; background-color: #ABA483 }" + _
             ".SubTable    { font-family: Tahoma; font-size: 8pt; margin-left: 10; margin-right: 10 }" + _
             ".MainTable   { font-family: Tahoma; font-size: 8pt; border: 2px solid #ABA483 }" + _
-            "--></style></head><body>" + ChrW(13) + ChrW(10))
+            "--></style></head><body>" + vbCrLf)
 
 
             ' Report update status
             Body.AppendFormat("<table border='1' width='98%' id='MainTable' class='MainTable' style='border-collapse: collapse; border-width: 1px'>" + _
             " <tr><td class='SectionHead' nowrap align='left' valign='top'><p style='margin-left: 3px'>New Update Alert</td></tr>" + _
-            "<tr><td style='border-bottom-style: none; border-bottom-width: medium'><p style='margin-left: 5px'>The following {0} new updates have been synchronized since {1}.<br><br></td></tr>" + ChrW(13) + ChrW(10), _
+            "<tr><td style='border-bottom-style: none; border-bottom-width: medium'><p style='margin-left: 5px'>The following {0} new updates have been synchronized since {1}.<br><br></td></tr>" + vbCrLf, _
             SecurityUpdates.Count + NonSecurityUpdates.Count, DateTime.Now.ToLongDateString)
 
 
             Dim update As IUpdate
             If SecurityUpdates.Count > 0 Then
                 Body.Append("<tr><td class='SectionHead' nowrap align='left' valign='top'><p style='margin-left: 3px'>Critical and Security Updates</td>" + _
-                "</tr><tr><td>" + ChrW(13) + ChrW(10))
+                "</tr><tr><td>" + vbCrLf)
 
-                Body.Append("<table border='0' width='90%' id='CriticalUpdates' class='SubTable' style='border-collapse: collapse'>" + ChrW(13) + ChrW(10))
+                Body.Append("<table border='0' width='90%' id='CriticalUpdates' class='SubTable' style='border-collapse: collapse'>" + vbCrLf)
 
                 For Each update In SecurityUpdates
                     'Web page locations
@@ -814,51 +814,51 @@ Public Class USNotifyService
                     ' The first additional-information URL becomes the title link. Without one,
                     ' the title is shown as plain text.
                     If AdditionalURLs.Count > 0 Then
-                        Body.AppendFormat("<tr><td nowrap><b><a target='_blank 'href='{0}'>{1}</a></b></td></tr>" + ChrW(13) + ChrW(10), AdditionalURLs(0), update.Title)
+                        Body.AppendFormat("<tr><td nowrap><b><a target='_blank 'href='{0}'>{1}</a></b></td></tr>" + vbCrLf, AdditionalURLs(0), update.Title)
                     Else
-                        Body.AppendFormat("<tr><td nowrap><b>{0}</b></td></tr>" + ChrW(13) + ChrW(10), update.Title)
+                        Body.AppendFormat("<tr><td nowrap><b>{0}</b></td></tr>" + vbCrLf, update.Title)
                     End If
 
                     ' In the security section, severity is shown only when the update has one set.
                     If update.MsrcSeverity <> MsrcSeverity.Unspecified Then
-                        Body.AppendFormat("<tr><td ><b>Severity: {0}</b></td></tr>" + ChrW(13) + ChrW(10), update.MsrcSeverity.ToString)
+                        Body.AppendFormat("<tr><td ><b>Severity: {0}</b></td></tr>" + vbCrLf, update.MsrcSeverity.ToString)
                     End If
-                    Body.AppendFormat("<tr><td>{0}</td></tr>" + ChrW(13) + ChrW(10), update.Description)
-                    Body.AppendFormat("<tr><td nowrap>&nbsp;</td></tr>" + ChrW(13) + ChrW(10))
+                    Body.AppendFormat("<tr><td>{0}</td></tr>" + vbCrLf, update.Description)
+                    Body.AppendFormat("<tr><td nowrap>&nbsp;</td></tr>" + vbCrLf)
                 Next
-                Body.Append("</table>" + ChrW(13) + ChrW(10))
+                Body.Append("</table>" + vbCrLf)
 
             End If
 
             If NonSecurityUpdates.Count > 0 Then
                 Body.Append("<tr><td class='SectionHead' nowrap align='left' valign='top'><p style='margin-left: 3px'>Non-critical and non-security Updates</td>" + _
-                "</tr><tr><td>" + ChrW(13) + ChrW(10))
+                "</tr><tr><td>" + vbCrLf)
 
-                Body.Append("<table border='0' width='90%' id='CriticalUpdates' class='SubTable' style='border-collapse: collapse'>" + ChrW(13) + ChrW(10))
+                Body.Append("<table border='0' width='90%' id='CriticalUpdates' class='SubTable' style='border-collapse: collapse'>" + vbCrLf)
 
                 For Each update In NonSecurityUpdates
                     'Web page locations
                     AdditionalURLs = update.AdditionalInformationUrls
 
                     If AdditionalURLs.Count > 0 Then
-                        Body.AppendFormat("<tr><td nowrap><b><a target='_blank 'href='{0}'>{1}</a></b></td></tr>" + ChrW(13) + ChrW(10), AdditionalURLs(0), update.Title)
+                        Body.AppendFormat("<tr><td nowrap><b><a target='_blank 'href='{0}'>{1}</a></b></td></tr>" + vbCrLf, AdditionalURLs(0), update.Title)
                     Else
-                        Body.AppendFormat("<tr><td nowrap><b>{0}</b></td></tr>" + ChrW(13) + ChrW(10), update.Title)
+                        Body.AppendFormat("<tr><td nowrap><b>{0}</b></td></tr>" + vbCrLf, update.Title)
                     End If
 
-                    Body.AppendFormat("<tr><td ><b>Severity: {0}</b></td></tr>" + ChrW(13) + ChrW(10), update.MsrcSeverity.ToString)
-                    Body.AppendFormat("<tr><td>{0}</td></tr>" + ChrW(13) + ChrW(10), update.Description)
-                    Body.AppendFormat("<tr><td nowrap>&nbsp;</td></tr>" + ChrW(13) + ChrW(10))
+                    Body.AppendFormat("<tr><td ><b>Severity: {0}</b></td></tr>" + vbCrLf, update.MsrcSeverity.ToString)
+                    Body.AppendFormat("<tr><td>{0}</td></tr>" + vbCrLf, update.Description)
+                    Body.AppendFormat("<tr><td nowrap>&nbsp;</td></tr>" + vbCrLf)
                 Next
-                Body.Append("</table>" + ChrW(13) + ChrW(10))
-                Body.Append("<tr><td nowrap>&nbsp;</td></tr>" + ChrW(13) + ChrW(10))
+                Body.Append("</table>" + vbCrLf)
+                Body.Append("<tr><td nowrap>&nbsp;</td></tr>" + vbCrLf)
             End If
 
             ' Close out the tables
-            Body.Append("</table></body></html>" + ChrW(13) + ChrW(10))
+            Body.Append("</table></body></html>" + vbCrLf)
 
             EventLog.WriteEntry("A sync alert was generated at " + DateTime.Now.ToString + " and email was sent." + _
-            ChrW(13) + ChrW(10) + _
+            vbCrLf + _
             "The last sync alert was sent at " + LastSyncReport.ToString, _
             EventLogEntryType.Information, 4)
 
@@ -978,7 +978,7 @@ Public Class USNotifyService
 #Region " timer and Send Email functions "
 
     ' Service Timer elapse method
-    Private Sub Timer_Elapsed(ByVal ReplyAddress As Object, ByVal e As System.Timers.ElapsedEventArgs) Handles Timer.Elapsed
+    Private Sub Timer_Elapsed(ByVal sender As Object, ByVal e As System.Timers.ElapsedEventArgs) Handles Timer.Elapsed
         ' The timer only ever triggers live mode. Test mode comes from custom command 200.
         CreateReports(False)
     End Sub
