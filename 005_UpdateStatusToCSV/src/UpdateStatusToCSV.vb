@@ -55,7 +55,7 @@ Module UpdateStatusToCSV
                             ' CSV field. Needed adds downloaded and not installed computers,
                             ' for example 3 and 5 give 8.
                             Writer.WriteLine("{0}{1}{2},{3},{4},{5},{6},{7},{8},{9}",
-                                     Chr(34), upd.Title, Chr(34),
+                                     ControlChars.Quote, upd.Title, ControlChars.Quote,
                                      upd.UpdateClassificationTitle,
                                      retusum.InstalledCount.ToString,
                                      (retusum.DownloadedCount +
@@ -66,7 +66,7 @@ Module UpdateStatusToCSV
                                      "Never")
                         Else
                             Writer.WriteLine("{0}{1}{2},{3},{4},{5},{6},{7},{8},{9}",
-                                     Chr(34), upd.Title, Chr(34),
+                                     ControlChars.Quote, upd.Title, ControlChars.Quote,
                                      upd.UpdateClassificationTitle,
                                      retusum.InstalledCount.ToString,
                                      (retusum.DownloadedCount +
