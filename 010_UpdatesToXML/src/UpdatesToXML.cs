@@ -3,7 +3,6 @@ using Microsoft.UpdateServices.Administration;
 
 namespace UpdatesToXML
 {
-    [Microsoft.VisualBasic.CompilerServices.StandardModule]
     internal static class UpdatesToXML
     {
         [STAThread]
@@ -11,7 +10,6 @@ namespace UpdatesToXML
         {
             IUpdateServer server;
             UpdateCollection updates;
-            IUpdate update;
             System.Xml.XmlTextWriter xml = null;
 
             try
@@ -31,15 +29,13 @@ namespace UpdatesToXML
                 server = AdminProxy.GetUpdateServer();
                 // ApprovedStates.Any with the full DateTime range and null category and
                 // classification filters asks for every update the server knows.
-                updates = server.GetUpdates(ApprovedStates.Any, DateTime.MinValue, DateTime.MaxValue, (UpdateCategoryCollection)null, (UpdateClassificationCollection)null);
+                updates = server.GetUpdates(ApprovedStates.Any, DateTime.MinValue, DateTime.MaxValue, null, null);
 
                 // grab some info and write it to XML
                 foreach (IUpdate updateItem in updates)
                 {
-                    update = updateItem;
-                    // The writer is passed by ref so every update is written into the same open
-                    // Updates element.
-                    GetUpdateXML(ref xml, ref update);
+                    // Every update is written into the same open Updates element.
+                    GetUpdateXML(xml, updateItem);
                 }
 
                 // close XML
@@ -70,14 +66,14 @@ namespace UpdatesToXML
         /// then the four relationship lists. Each Start call here has a matching End call, so the
         /// caller's element nesting is unchanged on return.
         /// </summary>
-        public static void GetUpdateXML(ref System.Xml.XmlTextWriter xml, ref IUpdate update)
+        public static void GetUpdateXML(System.Xml.XmlTextWriter xml, IUpdate update)
         {
             System.Collections.Specialized.StringCollection knowledgebaseArticles;
             System.Collections.Specialized.StringCollection securityBulletins;
             System.Collections.Specialized.StringCollection additionalInformation;
-            UpdateCollection updatesThatIncludThisUpdate;
-            UpdateCollection updatesIncludedByThsUpdate;
-            UpdateCollection updatesSupersededThisUpdate;
+            UpdateCollection updatesThatIncludeThisUpdate;
+            UpdateCollection updatesIncludedByThisUpdate;
+            UpdateCollection updatesSupersededByThisUpdate;
             UpdateCollection updatesThatSupersedeThisUpdate;
 
             // write the status bits
@@ -129,16 +125,16 @@ namespace UpdatesToXML
             xml.WriteEndElement();
 
             // write the updates this update includes
-            updatesIncludedByThsUpdate = update.GetRelatedUpdates(UpdateRelationship.UpdatesIncludedInUpdate);
+            updatesIncludedByThisUpdate = update.GetRelatedUpdates(UpdateRelationship.UpdatesIncludedInUpdate);
             // Both include lists are fetched before either is written, each through its own server
             // query.
-            updatesThatIncludThisUpdate = update.GetRelatedUpdates(UpdateRelationship.UpdatesIncludingUpdate);
+            updatesThatIncludeThisUpdate = update.GetRelatedUpdates(UpdateRelationship.UpdatesIncludingUpdate);
             // The relationship elements are written only when the list is non-empty; a reader must
             // treat a missing element as an empty list.
-            if (updatesIncludedByThsUpdate.Count > 0)
+            if (updatesIncludedByThisUpdate.Count > 0)
             {
                 xml.WriteStartElement("UpdatesIncludedByThisUpdate");
-                foreach (IUpdate relatedUpdatesUpdate in updatesIncludedByThsUpdate)
+                foreach (IUpdate relatedUpdatesUpdate in updatesIncludedByThisUpdate)
                 {
                     xml.WriteStartElement("Update");
                     xml.WriteAttributeString("UpdateID", relatedUpdatesUpdate.Id.UpdateId.ToString().ToUpper());
@@ -150,10 +146,10 @@ namespace UpdatesToXML
             }
 
             // write the updates that include this update
-            if (updatesThatIncludThisUpdate.Count > 0)
+            if (updatesThatIncludeThisUpdate.Count > 0)
             {
                 xml.WriteStartElement("UpdatesThatIncludThisUpdate");
-                foreach (IUpdate relatedUpdatesUpdate in updatesThatIncludThisUpdate)
+                foreach (IUpdate relatedUpdatesUpdate in updatesThatIncludeThisUpdate)
                 {
                     xml.WriteStartElement("Update");
                     xml.WriteAttributeString("UpdateID", relatedUpdatesUpdate.Id.UpdateId.ToString().ToUpper());
@@ -165,14 +161,13 @@ namespace UpdatesToXML
             }
 
             // write the updates this update supersedes
-            updatesSupersededThisUpdate = update.GetRelatedUpdates(UpdateRelationship.UpdatesSupersededByUpdate);
-            // The supersede lists are fetched as a pair in the same way; the variable name
-            // updatesSupersededThisUpdate holds the updates this one supersedes.
+            updatesSupersededByThisUpdate = update.GetRelatedUpdates(UpdateRelationship.UpdatesSupersededByUpdate);
+            // The supersede lists are fetched as a pair in the same way.
             updatesThatSupersedeThisUpdate = update.GetRelatedUpdates(UpdateRelationship.UpdatesSupersedingUpdate);
-            if (updatesSupersededThisUpdate.Count > 0)
+            if (updatesSupersededByThisUpdate.Count > 0)
             {
                 xml.WriteStartElement("UpdatesSupersededByThisUpdate");
-                foreach (IUpdate relatedUpdatesUpdate in updatesSupersededThisUpdate)
+                foreach (IUpdate relatedUpdatesUpdate in updatesSupersededByThisUpdate)
                 {
                     xml.WriteStartElement("Update");
                     xml.WriteAttributeString("UpdateID", relatedUpdatesUpdate.Id.UpdateId.ToString().ToUpper());
