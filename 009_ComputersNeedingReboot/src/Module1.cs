@@ -49,13 +49,13 @@ namespace ComputersNeedingReboot
 
           rows.AppendFormat("<tr><td>{0}</td><td >{1}</td><td>{2}</td></tr>", c.FullDomainName, updates.Count.ToString(), c.LastReportedStatusTime);
           // These format strings contain no placeholders, so the text is appended unchanged.
-          rows.AppendFormat("<tr><td>", new object[0]);
-          rows.AppendFormat("<table border='1' width='98%' class='MainTable' style='border-collapse: collapse; border-width: 1px'> <tr><td class='SectionHead' nowrap align='left' valign='top'>Updates needing reboot</td></tr>", new object[0]);
+          rows.AppendFormat("<tr><td>");
+          rows.AppendFormat("<table border='1' width='98%' class='MainTable' style='border-collapse: collapse; border-width: 1px'> <tr><td class='SectionHead' nowrap align='left' valign='top'>Updates needing reboot</td></tr>");
           foreach (IUpdate update in updates)
           {
             rows.AppendFormat("<tr><td>{0}</td></tr>", update.Title);
           }
-          rows.AppendFormat("</tr></td></table>", new object[0]);
+          rows.AppendFormat("</tr></td></table>");
         }
 
         html.Append("<html><head><meta http-equiv='Content-Language' content='en-us'><meta http-equiv='Content-Type' content='text/html; charset=windows-1252'><style><!--.SectionHead { font-family: Tahoma; font-size: 8pt; color: #FFFFFF; font-weight: bold; margin: 4 5; background-color: #ABA483 }.SubTable    { font-family: Tahoma; font-size: 8pt; margin-left: 10; margin-right: 10 }.MainTable   { font-family: Tahoma; font-size: 8pt; border: 2px solid #ABA483 }--></style></head><body>");
