@@ -7,7 +7,6 @@ using System;
 
 namespace CleanStaleComputers
 {
-	[StandardModule]
 	internal static class Module1
 	{
 		
@@ -73,16 +72,13 @@ namespace CleanStaleComputers
 				}
 				CleanUp();
 			}
-			catch (global::System.Exception exc) {
-				ProjectData.SetProjectError(exc);
-				Exception e = exc;
+			catch (Exception e) {
 				Console.WriteLine("An error occured while trying to clean up stale computers. Details: {0}", e.ToString());
-				ProjectData.ClearProjectError();
 			}
 		}
 		public static void CleanUp()
 		{
-			ComputerTargetScope taretscope;
+			ComputerTargetScope targetScope;
 			ComputerTargetCollection targets;
 			ComputerTargetCollection CompTargs;
 			IUpdateServer updatesrv;
@@ -114,12 +110,12 @@ namespace CleanStaleComputers
 					targets = staleGroup.GetComputerTargets();
 				}
 				// Get computers to remove from the server
-				taretscope = new ComputerTargetScope();
+				targetScope = new ComputerTargetScope();
 				// ToLastSyncTime limits the scope to computers whose last sync is no later than
 				// the cutoff; computers reporting to downstream servers are left out.
-				taretscope.ToLastSyncTime = dtLastContactDate;
-				taretscope.IncludeDownstreamComputerTargets = false;
-				foreach (IComputerTarget oDTarget in updatesrv.GetComputerTargets(taretscope)) {
+				targetScope.ToLastSyncTime = dtLastContactDate;
+				targetScope.IncludeDownstreamComputerTargets = false;
+				foreach (IComputerTarget oDTarget in updatesrv.GetComputerTargets(targetScope)) {
 					if (!bDelete) {
 						// Computers already in the stale group are skipped so a rerun doesn't list
 						// or add them again; targets is only loaded in move mode, which is the
@@ -180,11 +176,8 @@ namespace CleanStaleComputers
 					}
 				}
 			}
-			catch (global::System.Exception exc) {
-				ProjectData.SetProjectError(exc);
-				Exception e = exc;
+			catch (Exception e) {
 				Console.WriteLine("An error occurred while trying to clean up stale computers. Details: {0}", e.ToString());
-				ProjectData.ClearProjectError();
 			}
 		}
 	}
