@@ -62,11 +62,11 @@ namespace Microsoft.WsusMigrationTools
             nodesForModes.Add(SettingsToImport.Approvals, ImportApprovalsNodeList);
             nodesForModes.Add(SettingsToImport.All, ImportAllNodeList);
 
-            foreach (SettingsToImport foo in Enum.GetValues(typeof(SettingsToImport)))
+            foreach (SettingsToImport setting in Enum.GetValues(typeof(SettingsToImport)))
             {
-                if ((settingsToImport & foo) == foo)
+                if ((settingsToImport & setting) == setting)
                 {
-                    string[] nodes = (string[])nodesForModes[foo];
+                    string[] nodes = (string[])nodesForModes[setting];
                     foreach (string item in nodes)
                     {
                         nodesToProcess.Add(item);
@@ -129,9 +129,9 @@ namespace Microsoft.WsusMigrationTools
 
                 foreach (IComputerTargetGroup group in marked)
                 {
-                    string foo = group.Name;
+                    string groupName = group.Name;
                     group.Delete();
-                    Console.WriteLine("Deleted targetgroup {0} as it did not exist in the xml.", foo);
+                    Console.WriteLine("Deleted targetgroup {0} as it did not exist in the xml.", groupName);
                 }
             }
         }
