@@ -108,12 +108,11 @@ Public Class MainForm
     ''' Order matters: the first-level OUs and the canonical root name are read from the designer's
     ''' search root before any tree handler reassigns DirectorySearcher.SearchRoot.
     ''' </summary>
-    Private Sub Form1_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
+    Private Sub MainForm_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         Dim ADObj As DirectoryEntry
         Dim OUnode As TreeNode
         Dim Trans As NameTranslate
         Dim CN As String
-        Dim dc As String
 
         Try
             'Initialize AD Tree
@@ -152,7 +151,6 @@ Public Class MainForm
 
             'Convert distinguished name to canonical name
             Trans = New NameTranslateClass
-            dc = New String("unknown")
             Trans.Init(3, "")
             Trans.Set(1, Mid(DirectorySearcher.SearchRoot.Path, 8))
             RootOUnode.Text = Trans.Get(2)
@@ -187,12 +185,12 @@ Public Class MainForm
             For Each ADComputerItem As ListViewItem In Me.DSComputersListView.Items
                 'We have a checked computer
                 If ADComputerItem.Checked Then
-                    For Each SelectedNode As TreeNode In WUSTreeView.Nodes
-                        If SelectedNode Is WUSTreeView.SelectedNode Then
+                    For Each GroupNode As TreeNode In WUSTreeView.Nodes
+                        If GroupNode Is WUSTreeView.SelectedNode Then
                             'skip the node already selected
                         Else
                             'Removes the computer if it exists in another target group
-                            Dim TargetNodeMembers As TargetGroupMembers = SelectedNode.Tag
+                            Dim TargetNodeMembers As TargetGroupMembers = GroupNode.Tag
                             'The group holds clones, so the computer is found by its name
                             Dim StagedItem As ListViewItem = TargetNodeMembers.Computers.Items.Cast(Of ListViewItem)().FirstOrDefault(Function(Staged) Staged.Text = ADComputerItem.Text)
                             'Check if the computer exists in this group
@@ -264,7 +262,7 @@ Public Class MainForm
         Try
             If e.Action = TreeViewAction.Expand Then
                 If e.Node Is RootOUnode Then
-                    ' The root's children are already loaded in Form1_Load and its Tag is not a
+                    ' The root's children are already loaded in MainForm_Load and its Tag is not a
                     ' directory entry.
                     Exit Sub
                 End If
@@ -317,9 +315,9 @@ Public Class MainForm
         Try
             If e.Action <> TreeViewAction.Expand Then
                 _ADComputerItem = New ListViewItem
-                DNS = New String("Unknown")
-                _OperatingSystem = New String("Unknown")
-                _OperatingSystemVersion = New String("Unknown")
+                DNS = "Unknown"
+                _OperatingSystem = "Unknown"
+                _OperatingSystemVersion = "Unknown"
 
                 DSComputersListView.Items.Clear()
                 ' A checkbox-free placeholder row is forced to paint because the search below
